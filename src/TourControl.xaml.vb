@@ -64,6 +64,8 @@ Public Class TourControl : Inherits UserControl : Implements IComparable : Imple
         Me.CMB_bustype.ItemsSource = Me.bustypes
 
         Me.par = par
+        ' The card is its own DataContext, so EXP_tour's header shows Dutyshift.Name.
+        Me.DataContext = Me
         ' The brush is created here because Attention animates its Color.
         Me.Background = New SolidColorBrush(Colors.Transparent)
         Me.refreshData(ds)
@@ -188,10 +190,10 @@ Public Class TourControl : Inherits UserControl : Implements IComparable : Imple
     Public ReadOnly Property SortDescription As Integer
         Get
             Try
-                ' Sort key is State times 10000 plus the Minutes component of the time until the
-                ' first trip starts. For example, state 2 with 30 minutes left gives 20030. With
-                ' no trips, First throws, and the key falls back to 0.
-                Return ds.State * 10000 + (ds.Trips.First.StartTime - Now).Minutes
+                ' Sort key is State times 10000 plus the whole minutes until the first trip
+                ' starts. For example, state 2 with 1 h 10 min left gives 20070. With no trips,
+                ' First throws, and the key falls back to 0.
+                Return ds.State * 10000 + CInt(Math.Floor((ds.Trips.First.StartTime - Now).TotalMinutes))
             Catch
                 Return 0
             End Try
