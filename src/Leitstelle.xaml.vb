@@ -66,7 +66,7 @@ Public Class Leitstelle
         Task.Run(Sub() DelDrivesTill(DateTime.Now))
     End Sub
     Public Sub DelDrivesTill(time As DateTime)
-        For Each s In shifts.FindAll(Function(x) x.State = Objects.DutyShift.stateEnum.Deleted)
+        For Each s In shifts.FindAll(Function(x) x.State <> Objects.DutyShift.stateEnum.Deleted)
             ' Only trips that start strictly before time are marked, one at a time on this
             ' worker thread.
             s.Trips.FindAll(Function(x) x.StartTime < time).ForEach(Sub(x) MainWindow.Instance.conn.MarkDutyTripDone(x).Wait())

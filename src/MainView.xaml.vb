@@ -62,9 +62,9 @@ Partial Public Class MainView
         End If
 
 
-        ' CheckDeparture runs every minute on the calling thread, outside the Dispatcher.
+        ' CheckDeparture runs every minute on the UI thread, where the cards are added and removed.
         If tc IsNot Nothing Then
-            tc.CheckDeparture()
+            Dispatcher.Invoke(Sub() tc.CheckDeparture())
         End If
     End Sub
 

@@ -18,9 +18,4 @@ Class MainWindow
         TS.connect()
         CC_main.Content = New MainView(Me)
     End Sub
-
-    Private Sub MainWindow_Closed(sender As Object, e As EventArgs) Handles Me.Closed
-        ' The clock's worker thread loops forever and would keep the program alive.
-        End
-    End Sub
 End Class

@@ -54,8 +54,9 @@ Public Class TS3ClientQuery
 
             Catch ex As Exception
 
+                cl.Close()
                 cl = New TcpClient
-                connect()
+                If Not connect() Then Return New Tuple(Of Boolean, List(Of String))(False, data)
                 Return getAnswer(order)
             End Try
         End SyncLock
@@ -98,7 +99,7 @@ Public Class TS3ClientQuery
     Public Sub PokeUser(username As String, message As String)
         Dim Userlist = getUserNameAndID()
         For Each x In Userlist
-            If x.Item1.Contains(username) Then
+            If x.Item1 = username Then
                 Dim ans = getAnswer("clientpoke clid=" + x.Item2.ToString + " msg=" + message.Replace(" ", "\s"))
             End If
         Next

@@ -212,11 +212,15 @@ Public Class TourControl : Inherits UserControl : Implements IComparable : Imple
     Private Async Sub CMB_bustype_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles CMB_bustype.SelectionChanged
         ' SelectionChanged also fires when the selection becomes empty. Nothing is loaded then.
         If IsNothing(Me.CMB_bustype.SelectedItem) Then Return
+        Dim fromRefresh As Boolean = Me.onRefresh
         Dim answer As ListAnswer(Of Bus) = Await MainWindow.Instance.conn.getBusses(CType(Me.CMB_bustype.SelectedItem, BusType))
+        ' A change that refreshData started is not saved back, even though refreshData is done by now.
+        Me.onRefresh = fromRefresh
         Me.busses = answer.Result
         Me.CMB_busnr.ItemsSource = Me.busses
         ' Replacing ItemsSource can clear the box, so the shift's bus number is put back.
         Me.CMB_busnr.Text = ds.BusNr
+        Me.onRefresh = False
     End Sub
 
     ''' <summary>

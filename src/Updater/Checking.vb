@@ -35,11 +35,15 @@ Public Class Checking
             Return ""
         End If
         Dim strm As FileStream = File.OpenRead(file_name)
-        strm.Position = 0
-        Dim hashBytes As Byte() = x.ComputeHash(strm)
-        Dim sf = PrintByteArray(hashBytes)
-        strm.Close()
-        Return sf
+        Try
+            strm.Position = 0
+            Dim hashBytes As Byte() = x.ComputeHash(strm)
+            Dim sf = PrintByteArray(hashBytes)
+            Return sf
+        Finally
+            strm.Close()
+            x.Dispose()
+        End Try
     End Function
 
     Private Shared Function PrintByteArray(array As Byte()) As String

@@ -17,7 +17,7 @@ Public Class JSONSerializer(Of TType As Class)
         Dim serializer As New DataContractJsonSerializer(GetType(TType))
         Using stream As New MemoryStream()
             serializer.WriteObject(stream, instance)
-            Return Encoding.Default.GetString(stream.ToArray())
+            Return Encoding.UTF8.GetString(stream.ToArray())
         End Using
     End Function
 
@@ -30,7 +30,7 @@ Public Class JSONSerializer(Of TType As Class)
     ''' <returns>A new instance of TType that is set to the values
     ''' from the JSON string</returns>
     Public Shared Function DeSerialize(json As String) As TType
-        Using stream As New MemoryStream(Encoding.Default.GetBytes(json))
+        Using stream As New MemoryStream(Encoding.UTF8.GetBytes(json))
             Dim serializer As New DataContractJsonSerializer(GetType(TType))
             Return TryCast(serializer.ReadObject(stream), TType)
         End Using

@@ -14,6 +14,7 @@ Public Class ClientQueryServer
     Private ReadOnly nicknames As List(Of String)
     Private ReadOnly output As TextWriter
     Private ReadOnly listener As New TcpListener(IPAddress.Loopback, 25639)
+    Private ReadOnly clients As New List(Of TcpClient)
 
     ''' <summary>
     ''' The clients get clid 1, 2, ... in the order given and all sit in channel 1; the first is
@@ -31,6 +32,9 @@ Public Class ClientQueryServer
                      Try
                          While True
                              Dim client = listener.AcceptTcpClient()
+                             SyncLock clients
+                                 clients.Add(client)
+                             End SyncLock
                              Task.Run(Sub() Serve(client))
                          End While
                      Catch ex As SocketException
@@ -39,8 +43,14 @@ Public Class ClientQueryServer
                  End Sub)
     End Sub
 
+    ''' <summary>
+    ''' Stops listening and drops every connection, as when TeamSpeak quits.
+    ''' </summary>
     Public Sub [Stop]()
         listener.Stop()
+        SyncLock clients
+            clients.ForEach(Sub(c) c.Close())
+        End SyncLock
     End Sub
 
     Private Sub Serve(client As TcpClient)

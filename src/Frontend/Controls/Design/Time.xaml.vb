@@ -6,7 +6,7 @@ Imports ELROREX.Leitstelle.API.Helpers
 
 Namespace Frontend.Controls.Design
 Public Class Time
-    Private t_data As New Thread(AddressOf BGThread)
+    Private t_data As New Thread(AddressOf BGThread) With {.IsBackground = True}
     Private lastScrollLockState As Boolean = False
     ''' <summary>
     ''' These events are raised on the worker thread, not the UI thread, so handlers that touch
@@ -40,7 +40,7 @@ Public Class Time
         ' The timestamps start at DateTime(0), so every event fires on the first pass. After that,
         ' each interval counts from when it last fired, so with 500 ms polling Each5Seconds comes
         ' a little over 5 seconds apart.
-        If lastSecond.AddSeconds(0) < DateTime.Now Then
+        If lastSecond.AddSeconds(1) < DateTime.Now Then
             RaiseEvent EachSecond()
             lastSecond = DateTime.Now
         End If
