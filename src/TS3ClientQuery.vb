@@ -77,10 +77,10 @@ Public Class TS3ClientQuery
 
             Dim ans = getAnswer("whoami")
             If ans.Item1 Then
-                Dim channelid = (From x In ans.Item2 Select x).First().Split(" ")(1)
+                Dim channelid = ans.Item2.First().Split(" ")(1)
                 ans = getAnswer("channelclientlist " + channelid)
                 If ans.Item1 Then
-                    For Each x As String In (From k In ans.Item2 Select k).First.Split("|")
+                    For Each x As String In ans.Item2.First.Split("|")
                         Dim Nick = ""
                         Dim Id = -1
                         For Each z As String In x.Split(" ")
@@ -100,7 +100,7 @@ Public Class TS3ClientQuery
         Dim Userlist = getUserNameAndID()
         For Each x In Userlist
             If x.Item1 = username Then
-                Dim ans = getAnswer("clientpoke clid=" + x.Item2.ToString + " msg=" + message.Replace(" ", "\s"))
+                getAnswer("clientpoke clid=" + x.Item2.ToString + " msg=" + message.Replace(" ", "\s"))
             End If
         Next
     End Sub

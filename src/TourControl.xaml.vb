@@ -36,24 +36,22 @@ Public Class TourControl : Inherits UserControl : Implements IComparable : Imple
 
     Public ReadOnly Property nextDeparture As Date
         Get
-            ' Date.MaxValue stands in when there are no trips, so a shift without trips compares
-            ' later than any real departure.
-            Dim ret As Date = Date.MaxValue
             If (Not IsNothing(Me.ds.Trips)) AndAlso (Me.ds.Trips.Count > 0) Then
                 Return Me.ds.Trips.First.StartTime
             End If
-            Return ret
+            ' Date.MaxValue stands in when there are no trips, so a shift without trips compares
+            ' later than any real departure.
+            Return Date.MaxValue
         End Get
     End Property
     Public ReadOnly Property nextArrival As Date
         Get
-            Dim ret As Date = Date.MaxValue
             If (Not IsNothing(Me.ds.Trips)) AndAlso (Me.ds.Trips.Count > 0) AndAlso ((Not IsNothing(Me.ds.Trips.First.BusStops))) AndAlso (Me.ds.Trips.First.BusStops.Count > 0) Then
                 ' The last stop's Time is taken as minutes after the trip start. For example, a
                 ' start at 08:00 with a last stop Time of 45 gives 08:45.
                 Return Me.ds.Trips.First.StartTime.AddMinutes(Me.ds.Trips.First.BusStops.Last.Time)
             End If
-            Return ret
+            Return Date.MaxValue
         End Get
     End Property
 
@@ -182,7 +180,6 @@ Public Class TourControl : Inherits UserControl : Implements IComparable : Imple
         Dim dFahrer As String = CMB_driver.Text
         Dim comment As String = Me.TXT_comment.Text
         Task.Run(Sub()
-                     Dim tpList As List(Of DutyTrip) = ds.Trips
                      MainWindow.Instance.TS.PokeUser(dFahrer, comment)
                  End Sub)
     End Sub
@@ -205,7 +202,7 @@ Public Class TourControl : Inherits UserControl : Implements IComparable : Imple
             Return Me.SortDescription.CompareTo(CType(obj, TourControl).SortDescription)
         Else
             ' Comparing against anything other than a TourControl throws.
-            Throw New ArgumentException("o muss vom Typ 'TourControl' sein, ist aber vom Typ '" & TypeName(obj).ToString & "'.")
+            Throw New ArgumentException("o muss vom Typ 'TourControl' sein, ist aber vom Typ '" & TypeName(obj) & "'.")
         End If
     End Function
 

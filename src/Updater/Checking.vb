@@ -10,7 +10,6 @@ Public Class Checking
     Public Shared Function UpdateAvailable(path As String, parentURL As String) As Boolean
         Dim wC As New WebClient
         Dim var As UpdateData = JSONSerializer(Of UpdateData).DeSerialize(wC.DownloadString(parentURL + "data.php"))
-        Dim ret As Boolean = False
 
         For Each df In var.v_files
 
@@ -38,8 +37,7 @@ Public Class Checking
         Try
             strm.Position = 0
             Dim hashBytes As Byte() = x.ComputeHash(strm)
-            Dim sf = PrintByteArray(hashBytes)
-            Return sf
+            Return PrintByteArray(hashBytes)
         Finally
             strm.Close()
             x.Dispose()
