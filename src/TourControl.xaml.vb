@@ -71,7 +71,7 @@ Public Class TourControl : Inherits UserControl : Implements IComparable : Imple
 
     Public Sub refreshData(ByVal ds As DutyShift)
         ' Setting LB_state, CMB_driver and the other controls below raises the events handled by
-        ' CMB_busnr_SelectionChanged. This flag keeps those events from writing the refreshed
+        ' ShiftFields_Changed. This flag keeps those events from writing the refreshed
         ' values straight back to the server.
         Me.onRefresh = True
         Me.ds = ds
@@ -223,7 +223,7 @@ Public Class TourControl : Inherits UserControl : Implements IComparable : Imple
     ''' <summary>
     ''' Shared by four events. Every change sends all five fields together.
     ''' </summary>
-    Private Async Sub CMB_busnr_SelectionChanged(sender As Object, e As EventArgs) Handles LB_state.SelectionChanged, CMB_driver.LostKeyboardFocus, CMB_busnr.SelectionChanged, TXT_comment.LostKeyboardFocus
+    Private Async Sub ShiftFields_Changed(sender As Object, e As EventArgs) Handles LB_state.SelectionChanged, CMB_driver.LostKeyboardFocus, CMB_busnr.SelectionChanged, TXT_comment.LostKeyboardFocus
         If Me.onRefresh Then Return
         Await MainWindow.Instance.conn.ModifyDutyShift(ds, Me.CMB_driver.Text, Me.CMB_bustype.Text, Me.CMB_busnr.Text, Me.LB_state.SelectedIndex, Me.TXT_comment.Text)
     End Sub

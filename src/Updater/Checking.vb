@@ -9,9 +9,9 @@ Public Class Checking
     Private Shared ReadOnly Log As NLog.Logger = NLog.LogManager.GetCurrentClassLogger()
     Public Shared Function UpdateAvailable(path As String, parentURL As String) As Boolean
         Dim wC As New WebClient
-        Dim var As UpdateData = JSONSerializer(Of UpdateData).DeSerialize(wC.DownloadString(parentURL + "data.php"))
+        Dim data As UpdateData = JSONSerializer(Of UpdateData).DeSerialize(wC.DownloadString(parentURL + "data.php"))
 
-        For Each df In var.v_files
+        For Each df In data.v_files
 
             Try
 
@@ -37,14 +37,14 @@ Public Class Checking
         Try
             strm.Position = 0
             Dim hashBytes As Byte() = x.ComputeHash(strm)
-            Return PrintByteArray(hashBytes)
+            Return ToHexString(hashBytes)
         Finally
             strm.Close()
             x.Dispose()
         End Try
     End Function
 
-    Private Shared Function PrintByteArray(array As Byte()) As String
+    Private Shared Function ToHexString(array As Byte()) As String
         Dim y As String = ""
 
         For i = 0 To array.Length - 1
